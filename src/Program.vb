@@ -422,6 +422,9 @@ Partial Module Program
             'HANDLING WITH POST
             Using client As New HttpClient()
 
+                ' HttpClient sends nothing from the URL's user part, so given credentials go as HTTP Basic.
+                If Not (username = "" And password = "") Then client.DefaultRequestHeaders.Add("Authorization", "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes($"{username}:{password}")))
+
                 Dim jsonContent As New StringContent(Payload, Encoding.UTF8, "application/json")
 
                 Dim response As HttpResponseMessage = client.PostAsync(myURL, jsonContent).Result

@@ -1,0 +1,7 @@
+Partial Module Program
+
+    Private Sub BringConsoleToFront()
+        SetForegroundWindow(GetConsoleWindow())
+    End Sub
+
+End Module
