@@ -1,8 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-
 ' Starts postengine as the README does, with the Windows stand-ins and standard input closed.
 Public Module Runner
 

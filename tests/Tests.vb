@@ -1,6 +1,3 @@
-Imports System.IO
-Imports NAudio.Wave
-
 Public Class StartTests
 
     <Fact>

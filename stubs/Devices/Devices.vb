@@ -2,11 +2,6 @@
 ' Shelly relay/light (HTTP API): serves one of them on 127.0.0.1 with its state in memory.
 ' Start: Devices NETIO|SHELLY <port> [username password]; with a login, a request without
 ' those HTTP Basic credentials gets 401.
-Imports System.Collections.Specialized
-Imports System.Net
-Imports System.Text
-Imports System.Text.Json
-Imports System.Text.Json.Nodes
 
 Module Devices
 
