@@ -110,9 +110,9 @@ Partial Module Program
             ' test flag is "true". The string timeout is converted to milliseconds here.
             Dim returnpingValue As Boolean = PingToIP(myIP, myPingTimeout)
 
-            If myPingTest = "true" Then
+            If returnpingValue = False Then
 
-                If returnpingValue = False Then
+                If myPingTest = "true" Then
 
                     Console.WriteLine("❌ [PREVENTION PING TEST] PROCESS ABORTED > CLOSE WINDOW")
                     ' Restore first so a minimized window is visible before the wait.
@@ -122,7 +122,7 @@ Partial Module Program
                     Console.ReadLine()
                     Exit Sub
 
-                ElseIf returnpingValue = False Then
+                Else
 
                     Console.ForegroundColor = ConsoleColor.Yellow
                     Console.WriteLine("〰️ TRY IT ANYWAY...")
@@ -248,8 +248,8 @@ Partial Module Program
     Private Function PingToIP(ByVal myIP As String,
                               ByVal myTimeout As Integer) As Boolean
 
+        Dim ping As New Ping()
         Try
-            Dim ping As New Ping()
 
             ' An unresolvable host throws, and the Catch reports it as a failed ping.
             Dim reply As PingReply = ping.Send(myIP, myTimeout)
@@ -279,6 +279,7 @@ Partial Module Program
 
             Console.ForegroundColor = ConsoleColor.Red
             Console.WriteLine("❗ Ping Error " & ex.Message)
+            ping.Dispose()
             Return False
 
         End Try
@@ -416,7 +417,7 @@ Partial Module Program
             If username = "" And password = "" Then
                 myURL = "http://" & url & ":" & port & Payload
             Else
-                myURL = "http://" & username & ":" & password & "@" & url & ":" & port & Payload
+                myURL = "http://" & Uri.EscapeDataString(username) & ":" & Uri.EscapeDataString(password) & "@" & url & ":" & port & Payload
             End If
 
             'HANDLING WITH POST

@@ -34,7 +34,7 @@ Public Class PostTests
 
     <Theory>
     <InlineData("", "")>
-    <InlineData("admin", "pw")>
+    <InlineData("admin", "p#w/1")>
     Public Sub ShellyPostSwitchesTheRelay(username As String, password As String)
         Using device As New Device("SHELLY", {username, password}.Where(Function(s) s <> "").ToArray())
             Dim output As String = Run("SHELLY", "127.0.0.1", device.Port, username, password, "", "", "", RelayOn, "true", "1000")
