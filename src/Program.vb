@@ -354,7 +354,7 @@ Partial Module Program
         End Try
     End Sub
 
-    Private Function NetioSendHttpPost(ByVal url As String,
+    Private Function NetioSendHttpPost(ByVal ip As String,
                                 ByVal payload As String,
                                 ByVal username As String,
                                 ByVal password As String,
@@ -363,7 +363,7 @@ Partial Module Program
 
             ' NETIO always posts to the fixed /netio.json path, with the payload only as the JSON
             ' body.
-            myURL = "http://" & url & ":" & port & "/netio.json"
+            myURL = "http://" & ip & ":" & port & "/netio.json"
 
             ' The Basic header is sent even with empty credentials, which encodes ":" as "Og==".
             ' For example, "admin" and "pw" give "YWRtaW46cHc=". ASCII turns non-ASCII characters
@@ -407,7 +407,7 @@ Partial Module Program
         End Try
 
     End Function
-    Private Function ShellySendHttpPost(ByVal url As String,
+    Private Function ShellySendHttpPost(ByVal ip As String,
                                         ByVal Payload As String,
                                         ByVal username As String,
                                         ByVal password As String,
@@ -415,9 +415,9 @@ Partial Module Program
         Try
 
             If username = "" And password = "" Then
-                myURL = "http://" & url & ":" & port & Payload
+                myURL = "http://" & ip & ":" & port & Payload
             Else
-                myURL = "http://" & Uri.EscapeDataString(username) & ":" & Uri.EscapeDataString(password) & "@" & url & ":" & port & Payload
+                myURL = "http://" & Uri.EscapeDataString(username) & ":" & Uri.EscapeDataString(password) & "@" & ip & ":" & port & Payload
             End If
 
             'HANDLING WITH POST
